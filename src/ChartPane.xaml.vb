@@ -1,0 +1,35 @@
+' Inserts an image file into the active sheet at the active cell, shrinking it to fit within 800
+' by 600 while keeping its aspect ratio. Excel is reached through late-bound Object calls.
+Imports System.IO
+
+Partial Public Class ChartPane
+    Private _isInitialized As Boolean
+    Private _currentData As String
+    Private _chartsDir As String
+
+    Public Sub InsertImageFile(filePath As String)
+        If String.IsNullOrEmpty(filePath) OrElse Not File.Exists(filePath) Then Return
+
+        Dim addIn = Globals.ThisAddIn
+        Dim app As Object = addIn.Application
+        Dim sheet As Object = app.ActiveSheet
+
+        Dim left As Double = CDbl(app.ActiveCell.Left)
+        Dim top As Double = CDbl(app.ActiveCell.Top)
+
+        Dim pic As Object = sheet.Pictures.Insert(filePath)
+        pic.Left = left
+        pic.Top = top
+
+        Dim maxWidth As Double = 800
+        Dim maxHeight As Double = 600
+        Dim scaleW = maxWidth / pic.Width
+        Dim scaleH = maxHeight / pic.Height
+        ' Example: a 1600x900 picture gives 0.5 and about 0.67, so it becomes 800x450. Capping at
+        ' 1 means smaller images are never enlarged.
+        Dim scale = Math.Min(1, Math.Min(scaleW, scaleH))
+        pic.Width *= scale
+        pic.Height *= scale
+    End Sub
+
+End Class

@@ -1,0 +1,3 @@
+Imports System.Windows.Controls
+Partial Public Class CommentMgrPane
+End Class

@@ -1,0 +1,8 @@
+Imports System.Windows.Forms.Integration
+Imports Microsoft.Office.Tools
+
+Public Class FormulaHelperTaskPaneHost
+    Inherits System.Windows.Forms.UserControl
+    Private _elementHost As ElementHost
+    Private _formulaPane As FormulaHelperPane ' 复用已有的WPF控件
+End Class

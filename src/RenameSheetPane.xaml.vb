@@ -1,0 +1,4 @@
+Imports System.Windows.Controls
+
+Partial Public Class RenameSheetPane
+End Class
