@@ -32,4 +32,9 @@ Partial Public Class BatchExportPDFPane
 
 #End Region
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+    End Sub
 End Class

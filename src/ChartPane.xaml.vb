@@ -32,4 +32,8 @@ Partial Public Class ChartPane
         pic.Height *= scale
     End Sub
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WebViewChart?.Dispose()
+    End Sub
 End Class

@@ -30,4 +30,9 @@ Partial Public Class CommentMgrPane
     End Class
 #End Region
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+    End Sub
 End Class

@@ -33,4 +33,10 @@ Partial Public Class DashboardPane
 
     Friend WithEvents WebViewDashboard As Microsoft.Web.WebView2.Wpf.WebView2
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+        WebViewDashboard?.Dispose()
+    End Sub
 End Class

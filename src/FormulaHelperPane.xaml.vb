@@ -81,7 +81,7 @@ Partial Public Class FormulaHelperPane
     Public Sub New()
         InitializeComponent()
         AddHandler Loaded, AddressOf FormulaHelperPane_Loaded
-        AddHandler ChatPane.ChatThemeChanged, AddressOf ApplyThemeFromChat
+        AddHandler AiChatPane.ChatThemeChanged, AddressOf ApplyThemeFromChat
         ApplyThemeFromChat(Me, EventArgs.Empty)
 
         _categoryIcons = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
@@ -117,7 +117,7 @@ Partial Public Class FormulaHelperPane
     ''' current resources untouched.
     ''' </summary>
     Private Sub ApplyThemeFromChat(sender As Object, e As EventArgs)
-        Dim styles = ChatPane.GetCurrentThemeResources()
+        Dim styles = AiChatPane.GetCurrentThemeResources()
         If styles Is Nothing OrElse styles.Count = 0 Then Return
         For Each key In styles.Keys
             Me.Resources(key) = styles(key)

@@ -13,6 +13,9 @@ Imports Microsoft.VisualBasic.ApplicationServices
 Imports Microsoft.Web.WebView2.Core
 Imports Newtonsoft.Json
 Imports stdole
+Imports System.Diagnostics.CodeAnalysis
+Imports Microsoft.Office.Tools
+Imports Microsoft.Office.Tools.Excel
 
 Partial Public Class ImageIOPane
     Inherits System.Windows.Controls.UserControl
@@ -67,4 +70,10 @@ Partial Public Class ImageIOPane
         Public Property Shape As Microsoft.Office.Interop.Excel.Shape
     End Class
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+        _webView?.Dispose()
+    End Sub
 End Class

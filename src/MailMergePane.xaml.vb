@@ -29,4 +29,8 @@ Public Class MailMergePane
         Public Property TemplateContent As String
     End Class
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WebViewMailMerge?.Dispose()
+    End Sub
 End Class

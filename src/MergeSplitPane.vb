@@ -35,4 +35,8 @@ Partial Public Class MergeSplitPane
 
     Friend WithEvents WebViewMergeSplit As Microsoft.Web.WebView2.Wpf.WebView2
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WebViewMergeSplit?.Dispose()
+    End Sub
 End Class

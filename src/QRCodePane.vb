@@ -34,4 +34,9 @@ Partial Public Class QRCodePane
 
 #End Region
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+    End Sub
 End Class

@@ -67,4 +67,9 @@ Partial Public Class TextExtractPane
     ' 窗体数据（打开时从控件取出，关闭时回写）
     Private _formData As Dictionary(Of String, Object)
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+    End Sub
 End Class

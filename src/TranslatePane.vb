@@ -40,4 +40,10 @@ Partial Public Class TranslatePane
     Friend WithEvents WebViewTranslate As Microsoft.Web.WebView2.Wpf.WebView2
     Friend WithEvents NativeSettingsButton As Button
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If _disposed Then Return
+        _disposed = True
+        WebViewTranslate?.Dispose()
+    End Sub
 End Class

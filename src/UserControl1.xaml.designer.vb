@@ -1,6 +1,5 @@
 Partial Public Class UserControl1
     Inherits System.Windows.Controls.UserControl
-    Implements System.Windows.Markup.IComponentConnector
 
     Friend WithEvents LoadingOverlay As Global.System.Windows.Controls.Grid
     Friend WithEvents LoadingLogoText As Global.System.Windows.Controls.TextBlock

@@ -1,6 +1,5 @@
 Partial Public Class UserControl2
     Inherits System.Windows.Controls.UserControl
-    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector
 
     Friend WithEvents aiChatButton As Global.System.Windows.Controls.Button
     Friend WithEvents codeBoxButton As Global.System.Windows.Controls.Button

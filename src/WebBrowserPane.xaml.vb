@@ -13,4 +13,8 @@ Partial Public Class WebBrowserPane
         Public Property Url As String
     End Class
 
+    ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        WebViewBrowser?.Dispose()
+    End Sub
 End Class

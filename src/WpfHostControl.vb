@@ -3,6 +3,12 @@ Public Class WpfHostControl
     Private Class ReferenceComparer
         Implements IEqualityComparer(Of Object)
         Public Shared ReadOnly Instance As New ReferenceComparer()
+        Public Shadows Function Equals(x As Object, y As Object) As Boolean Implements IEqualityComparer(Of Object).Equals
+            Return ReferenceEquals(x, y)
+        End Function
+        Public Shadows Function GetHashCode(obj As Object) As Integer Implements IEqualityComparer(Of Object).GetHashCode
+            Return System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(obj)
+        End Function
     End Class
 
     Private _wpfControl As System.Windows.FrameworkElement
