@@ -17,6 +17,12 @@ Public Class ChatRequest
     ''' Typed as Object so any response format shape is serialized as given.
     ''' </summary>
     <JsonProperty("response_format")> Public Property ResponseFormat As Object
+    <JsonProperty("thinking")> Public Property Thinking As ThinkingOption
+    <JsonProperty("reasoning_effort")> Public Property ReasoningEffort As String
+End Class
+
+Public Class ThinkingOption
+    <JsonProperty("type")> Public Property Type As String
 End Class
 Public Class ChatMessage
     <JsonProperty("role")> Public Property Role As String

@@ -44,5 +44,11 @@ Partial Public Class DiagramEditorControl
         AddHandler WebViewDiagram.CoreWebView2.NavigationCompleted, AddressOf OnNavigationCompleted
     End Sub
 
+    Private Sub OnNavigationCompleted(sender As Object, e As CoreWebView2NavigationCompletedEventArgs)
+        If Not e.IsSuccess Then
+            Debug.WriteLine($"页面加载失败: {e.WebErrorStatus}")
+        End If
+    End Sub
+
 
 End Class

@@ -51,6 +51,12 @@ Public Class ChatChoice
     <JsonProperty("message")>
     Public Property Message As ChatMessage
 
+    ''' <summary>
+    ''' The piece of text a streamed chunk adds, answer or reasoning.
+    ''' </summary>
+    <JsonProperty("delta")>
+    Public Property Delta As DeepSeekCompletionResponse
+
     <JsonProperty("finish_reason")>
     Public Property FinishReason As String
 
@@ -63,6 +69,12 @@ Public Class UsageInfo
 
     <JsonProperty("completion_tokens")>
     Public Property CompletionTokens As Integer
+
+    <JsonProperty("prompt_cache_hit_tokens")>
+    Public Property PromptCacheHitTokens As Integer
+
+    <JsonProperty("prompt_cache_miss_tokens")>
+    Public Property PromptCacheMissTokens As Integer
 
     <JsonProperty("total_tokens")>
     Public Property TotalTokens As Integer
@@ -122,6 +134,8 @@ End Class
 ''' string, not Nothing, when no delta of that kind arrived.
 ''' </summary>
 Public Class DeepSeekCompletionResponse
+    <JsonProperty("content")>
     Public Property Content As String
+    <JsonProperty("reasoning_content")>
     Public Property ReasoningContent As String
 End Class

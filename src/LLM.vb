@@ -195,11 +195,11 @@ Public Class DeepSeekService
                                 End If
 
                                 ' ========== 解析 JSON 块 ==========
-                                Dim chunk As StreamChunk = Nothing
+                                Dim chunk As ChatResponse = Nothing
                                 Try
                                     ' A parse failure is wrapped with the raw payload in its
                                     ' message so subscribers can see what failed.
-                                    chunk = JsonConvert.DeserializeObject(Of StreamChunk)(payload)
+                                    chunk = JsonConvert.DeserializeObject(Of ChatResponse)(payload)
                                 Catch ex As JsonException
                                     RaiseEvent ErrorOccurred(Me, New DeepSeekErrorEventArgs With {
                                         .Exception = New Exception($"流式数据解析失败: {payload}", ex)
@@ -342,7 +342,7 @@ Public Class DeepSeekService
                                 End If
 
                                 ' ========== 解析 JSON 块 ==========
-                                Dim chunk As StreamChunk = JsonConvert.DeserializeObject(Of StreamChunk)(payload)
+                                Dim chunk As ChatResponse = JsonConvert.DeserializeObject(Of ChatResponse)(payload)
 
                                 ' 包含 usage 的终止块
                                 If chunk.Usage IsNot Nothing Then

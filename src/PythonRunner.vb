@@ -11,7 +11,13 @@ Imports Newtonsoft.Json.Linq
 ''' Python 命令行执行封装类 (支持输出表格 + 图片)
 ''' </summary>
 Public Class PythonRunner
+    Implements IDisposable
     Private _pythonPath As String
+
+    ''' <summary>Forgets the interpreter; the runner is not used again afterwards.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _pythonPath = Nothing
+    End Sub
 
     Public Sub New(pythonExePath As String)
         _pythonPath = pythonExePath

@@ -13,4 +13,10 @@ Public Class WpfHostControl
 
     Private _wpfControl As System.Windows.FrameworkElement
 
+    ''' <summary>Hosts a WPF control so that it can sit in a task pane.</summary>
+    Public Sub New(wpfControl As System.Windows.FrameworkElement)
+        _wpfControl = wpfControl
+        Controls.Add(New System.Windows.Forms.Integration.ElementHost With {.Dock = System.Windows.Forms.DockStyle.Fill, .Child = wpfControl})
+    End Sub
+
 End Class
