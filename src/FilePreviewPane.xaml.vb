@@ -327,6 +327,44 @@ Partial Public Class FilePreviewPane
     End Function
 
 
+    ''' <summary>
+    ''' Starts the page once: the pane's WebView2 shows FilePreview.html from the add-in's folder
+    ''' and takes its messages.
+    ''' </summary>
+    Private Async Sub FilePreviewControl_Loaded(sender As Object, e As RoutedEventArgs)
+        If _isInit Then Return
+        _isInit = True
+        Await WebViewPane.EnsureCoreWebView2Async()
+        AddHandler WebViewPane.CoreWebView2.WebMessageReceived, AddressOf OnPageMessage
+        WebViewPane.CoreWebView2.Navigate(New Uri(Path.Combine(WpsAddinRoot, "Pages", "FilePreview.html")).AbsoluteUri)
+    End Sub
+
+    ''' <summary>A hidden pane drops the search still running.</summary>
+    Private Sub FilePreviewControl_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
+        If Not CBool(e.NewValue) Then _searchCancellation?.Cancel()
+    End Sub
+
+    ''' <summary>
+    ''' "ready" marks the page as loaded; "search" starts a search of its root folder for its text,
+    ''' ending the one before, and the results go back to the page as a "results" message.
+    ''' </summary>
+    Private Sub OnPageMessage(sender As Object, e As Microsoft.Web.WebView2.Core.CoreWebView2WebMessageReceivedEventArgs)
+        Dim msg = JObject.Parse(e.WebMessageAsJson)
+        Select Case msg.Value(Of String)("type")
+            Case "ready"
+                _pageReady = True
+            Case "search"
+                _rootPath = msg.Value(Of String)("root")
+                _searchCancellation?.Cancel()
+                _searchCancellation = New CancellationTokenSource()
+                _treeGeneration += 1
+                _previewGeneration += 1
+                SearchAllFiles(msg.Value(Of String)("text"), _searchCancellation.Token, _rootPath, _treeGeneration,
+                               Sub(results) Dispatcher.Invoke(Sub() WebViewPane.CoreWebView2.PostWebMessageAsJson(
+                                   JsonConvert.SerializeObject(New With {.type = "results", .items = results}))))
+        End Select
+    End Sub
+
     Public Sub New()
         ' Loading and visibility changes reach the pane through these handlers.
         AddHandler Me.Loaded, AddressOf FilePreviewControl_Loaded

@@ -416,6 +416,30 @@ Partial Public Class UserAuthWindow
         End If
     End Sub
 
+    ''' <summary>
+    ''' Down moves into the open suggestion list; Enter there takes its selected address.
+    ''' </summary>
+    Private Sub EmailTextBox_KeyDown(sender As Object, e As KeyEventArgs)
+        If Not EmailSuggestionPopup.IsOpen Then Return
+        If e.Key = Key.Down Then
+            If EmailSuggestionList.SelectedIndex < 0 Then EmailSuggestionList.SelectedIndex = 0
+            EmailSuggestionList.Focus()
+            e.Handled = True
+        ElseIf e.Key = Key.Enter AndAlso EmailSuggestionList.SelectedItem IsNot Nothing Then
+            CompleteEmailFromList()
+            e.Handled = True
+        End If
+    End Sub
+
+    ''' <summary>A click in the email box offers the suggestions for its text again.</summary>
+    Private Sub EmailTextBox_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+        OnEmailCompletionTextChanged(sender, e)
+    End Sub
+
+    Private Sub EmailSuggestionList_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
+        CompleteEmailFromList()
+    End Sub
+
     Private Sub FocusPasswordInput(Optional selectAll As Boolean = False)
         If _passwordVisible Then
             RegisterPasswordVisibleBox.Focus()
