@@ -1,0 +1,12 @@
+' Plays Excel's part: creates the Excel stand-in, hands it to the add-in and runs its startup.
+Module Program
+    Sub Main()
+        Dim app = CreateObject("Excel.Application")
+        Dim addIn As New WPFTEST.ThisAddIn()
+        Console.WriteLine("Loading the add-in into Excel…")
+        addIn.Load(app)
+        For Each pane In addIn.CustomTaskPanes
+            Console.WriteLine($"Task pane: {pane.Title}")
+        Next
+    End Sub
+End Module
