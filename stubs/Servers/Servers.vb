@@ -79,10 +79,10 @@ Public Module Servers
                        w.Write("data: " & chunk.ToString(Newtonsoft.Json.Formatting.None) & vbLf & vbLf)
                        w.Flush()
                    End Sub
-        Dim pieces = {reasoning}.Select(Function(t) New JObject From {{"reasoning_content", t}}).
-            Concat(answer.Split(" "c).Select(Function(t, i) New JObject From {{"content", If(i = 0, t, " " & t)}}))
-        For Each delta In pieces
-            send(New JObject From {{"choices", New JArray(New JObject From {{"index", 0}, {"delta", delta}})}})
+        Dim sendDelta = Sub(delta As JObject) send(New JObject From {{"choices", New JArray(New JObject From {{"index", 0}, {"delta", delta}})}})
+        sendDelta(New JObject From {{"reasoning_content", reasoning}})
+        For Each piece In answer.Split(" "c).Select(Function(t, i) If(i = 0, t, " " & t))
+            sendDelta(New JObject From {{"content", piece}})
         Next
         send(New JObject From {{"choices", New JArray()}, {"usage", usage}})
         w.Write("data: [DONE]" & vbLf & vbLf)
@@ -97,12 +97,11 @@ Public Module Servers
     Private ReadOnly Codes As New Concurrent.ConcurrentDictionary(Of String, String)
     Private ReadOnly Rng As New Random()
 
-    Private Function IssueCode(email As String) As String
+    Private Sub IssueCode(email As String)
         Dim code = Rng.Next(100000, 1000000).ToString()
         Codes(email) = code
         Console.WriteLine($"[mail to {email}] code {code}")
-        Return code
-    End Function
+    End Sub
 
     ''' <summary>The last code sent to the address, as its mailbox would show it.</summary>
     Public Function LastCode(email As String) As String
