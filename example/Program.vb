@@ -2,6 +2,12 @@
 Module Program
     Sub Main()
         Dim app = CreateObject("Excel.Application")
+        Console.WriteLine($"Excel stand-in: {app.GetType().FullName}")
+        LoadAddIn(app)
+    End Sub
+
+    ' Kept apart from Main: ThisAddIn holds a WPF pane, so its type loads only here.
+    Private Sub LoadAddIn(app As Object)
         Dim addIn As New WPFTEST.ThisAddIn()
         Console.WriteLine("Loading the add-in into Excel…")
         addIn.Load(app)

@@ -3,6 +3,7 @@
 Imports System.IO
 
 Partial Public Class ChartPane
+    Implements IDisposable
     Private _isInitialized As Boolean
     Private _currentData As String
     Private _chartsDir As String
