@@ -150,16 +150,16 @@ Public Class AddInTests
     End Sub
 
     <Fact>
-    Public Sub ExcelStandInInsertsAPictureAtTheActiveCell()
-        Dim app = CreateObject("Excel.Application")
-        app.ActiveCell.Value = "=SUM(A1:A3)"
-        Assert.Equal("=SUM(A1:A3)", app.ActiveCell.Value)
-        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".png")
-        Using bmp As New System.Drawing.Bitmap(1600, 900)
-            bmp.Save(path)
-        End Using
-        Dim pic = app.ActiveSheet.Pictures.Insert(path)
-        Assert.Equal(1600.0, CDbl(pic.Width))
-        Assert.Equal(900.0, CDbl(pic.Height))
+    Public Sub SettingsInstanceMovesLegacyFileAndFillsSkillIds()
+        Dim fixedPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "AIExcelCopilot", "excelai-settings.json")
+        If File.Exists(fixedPath) Then File.Delete(fixedPath)
+        Dim legacyPath = Path.Combine(Path.GetTempPath(), "AIExcelCopilot_settings.json")
+        File.WriteAllText(legacyPath, "{""ActiveProviderId"": ""p"", ""Providers"": [{""Id"": ""p"", ""BaseUrl"": ""http://p/v1""}], ""Skills"": [{""Name"": ""s""}]}")
+        Dim settings = WPFTEST.MySettings.Instance
+        File.Delete(legacyPath)
+        Assert.True(File.Exists(fixedPath))
+        Assert.Equal("http://p/v1", settings.ActiveBaseUrl)
+        Assert.False(String.IsNullOrEmpty(settings.Skills(0).Id))
+        Assert.Contains(settings.Skills(0).Id, File.ReadAllText(fixedPath))
     End Sub
 End Class
