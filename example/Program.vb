@@ -14,5 +14,8 @@ Module Program
         For Each pane In addIn.CustomTaskPanes
             Console.WriteLine($"Task pane: {pane.Title}")
         Next
+        For Each button In addIn.Ribbons.SelectMany(Function(r) r.Tabs).SelectMany(Function(t) t.Groups).SelectMany(Function(g) g.Items)
+            Console.WriteLine($"Ribbon button: {button.Label}")
+        Next
     End Sub
 End Module

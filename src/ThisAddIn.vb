@@ -1,5 +1,6 @@
 ' The class Excel loads. The host hands in its application and raises Startup; startup creates the
-' task panes that the add-in has hosts for: the chart pane and the formula helper.
+' task panes that the add-in has hosts for: the chart pane and the formula helper. The host then
+' asks for the ribbon, whose buttons open the other windows and panes.
 Imports Excel = Microsoft.Office.Interop.Excel
 
 Public Class ThisAddIn
@@ -21,6 +22,10 @@ Public Class ThisAddIn
         CustomTaskPanes.Add(New WpfHostControl(ActiveTaskPane), "图表")
         CustomTaskPanes.Add(New FormulaHelperTaskPaneHost(), "公式助手")
     End Sub
+
+    Protected Overrides Function CreateRibbonObjects() As Microsoft.Office.Tools.Ribbon.RibbonBase()
+        Return {New AddInRibbon()}
+    End Function
 End Class
 
 Friend Module Globals
