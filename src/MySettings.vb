@@ -1,7 +1,8 @@
 ' Keeps one process-wide settings object, loaded lazily from a JSON file in the roaming AppData
 ' folder and written back by Save. On first load a missing file is copied from one of two older
 ' locations. A loaded file then gets a non-null provider list, and skills without an id get one,
-' which saves at once. An unreadable or invalid file yields defaults instead of an error.
+' which saves at once. An unreadable or invalid file yields defaults instead of an error; they are
+' not bound to that file, so Save cannot overwrite it.
 Imports System.IO
 Imports Newtonsoft.Json
 
@@ -117,9 +118,9 @@ Public Class MySettings
             End Try
         End If
         ' Reached on a missing file, a read or parse failure, or a file holding JSON null; the
-        ' first supported model becomes the selection.
+        ' first supported model becomes the selection. Only a missing file gets the path.
         Dim defaultSettings = New MySettings With {.SelectedModel = SupportedModels(0)}
-        defaultSettings._configPath = configPath
+        If Not File.Exists(configPath) Then defaultSettings._configPath = configPath
         Return defaultSettings
     End Function
 
@@ -135,8 +136,14 @@ Public Class MySettings
                 needSave = True
             End If
         Next
-        ' One save covers all assigned ids, so they stay the same on later loads.
-        If needSave Then Save()
+        ' One save covers all assigned ids, so they stay the same on later loads. A failed save
+        ' keeps the loaded settings, and the ids are assigned again on the next load.
+        If needSave Then
+            Try
+                Save()
+            Catch
+            End Try
+        End If
     End Sub
 
     ''' <summary>

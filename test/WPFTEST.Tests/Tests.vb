@@ -162,4 +162,21 @@ Public Class AddInTests
         Assert.False(String.IsNullOrEmpty(settings.Skills(0).Id))
         Assert.Contains(settings.Skills(0).Id, File.ReadAllText(fixedPath))
     End Sub
+
+    <Fact>
+    Public Sub SettingsFileSurvivesFailedSaveAndUnreadableFile()
+        Dim fixedPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "AIExcelCopilot", "excelai-settings.json")
+        Dim load = Function() CType(GetType(WPFTEST.MySettings).GetMethod("Load", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Nothing), WPFTEST.MySettings)
+        Directory.CreateDirectory(Path.GetDirectoryName(fixedPath))
+        File.WriteAllText(fixedPath, "{""ActiveProviderId"": ""p"", ""Providers"": [{""Id"": ""p"", ""BaseUrl"": ""http://p/v1""}], ""Skills"": [{""Name"": ""s""}]}")
+        ' Another program reading the file makes the save of the new skill id fail.
+        Using reader As New FileStream(fixedPath, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.Equal("http://p/v1", load().ActiveBaseUrl)
+        End Using
+        File.WriteAllText(fixedPath, "{ broken")
+        Dim defaults = load()
+        Assert.ThrowsAny(Of Exception)(Sub() defaults.Save())
+        Assert.Equal("{ broken", File.ReadAllText(fixedPath))
+        File.Delete(fixedPath)
+    End Sub
 End Class
