@@ -10,7 +10,9 @@ Public Class AddInRibbon
     Public Sub New()
         Dim group As New RibbonGroup With {.Label = "工具"}
         AddButton(group, "登录", Sub() Call New UserAuthWindow().Show())
-        AddButton(group, "API 设置", Sub() Call New SettingsWindow().ShowDialog())
+        ' The settings window opens on the stored active provider.
+        AddButton(group, "API 设置", Sub() Call New SettingsWindow With {
+                      .ProviderId = SettingsStore.GetActiveProvider(ConfigManager.Load(ConfigManager.DefaultConfigPath))?.Id}.ShowDialog())
         AddButton(group, "图表浏览", AddressOf OpenChartBrowser)
         AddPaneButton(group, "文件预览", Function() New FilePreviewPane())
         AddPaneButton(group, "流程图", Function()

@@ -1,9 +1,9 @@
 ' Lets the user choose, add, delete and edit AI service providers kept in the config file, and
 ' shows the account balance for the siliconflow provider. Each handler loads the config again from
-' ConfigManager.DefaultConfigPath instead of keeping it in a field. Add and delete change only
-' that loaded copy, which is then bound to the combo box. SaveCurrentProviderUi is what writes the
-' config file, and Closing calls it before copying the active provider into the public properties
-' for the caller.
+' ConfigManager.DefaultConfigPath instead of keeping it in a field. Add and delete save their
+' change to the file at once and bind the copy to the combo box. SaveCurrentProviderUi writes the
+' fields into the selected provider, and Closing calls it before copying the active provider into
+' the public properties for the caller.
 Imports System.Collections.Generic
 Imports System.Net.Http
 Imports System.Net.Http.Headers
@@ -43,8 +43,10 @@ Partial Public Class SettingsWindow
 
         ' 首先加载服务商列表
         Dim configData = ConfigManager.Load(ConfigManager.DefaultConfigPath)
-        ' Adds the siliconflow entry if it is missing, so there is a default item to select.
+        ' Adds the siliconflow entry if it is missing and saves it, so there is a default item to
+        ' select whose fields the file holds.
         SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", "https://api.siliconflow.cn")
+        ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
         ProviderComboBox.ItemsSource = configData.ApiProviders
         ProviderComboBox.DisplayMemberPath = "Name"
         ' Items show Name, and SelectedValue is matched against Id, so a provider is selected
@@ -61,7 +63,7 @@ Partial Public Class SettingsWindow
         End If
 
         ' These first values are replaced by LoadModelsForCurrentProvider below, which writes
-        ' the stored address and key of the provider it gets from the config.
+        ' the stored address and key of the selected provider.
         BaseUrlTextBox.Text = BaseUrl
 
         ApiKeyTextBox.Password = ApiKey
@@ -87,10 +89,10 @@ Partial Public Class SettingsWindow
         Dim configData = SettingsStore.SaveProvidersAndReturnConfig(ConfigManager.DefaultConfigPath)
         Dim active = SettingsStore.GetActiveProvider(configData)
         Me.ProviderId = active.Id
-        ' Any id other than exactly "custom" gets ConfigManager.DefaultBaseUrl instead of its
-        ' stored address, so "siliconflow" and ids such as "custom-yyyyMMddHHmmss" both take
-        ' the default.
-        Me.BaseUrl = If(active.Id = "custom", active.BaseUrl, ConfigManager.DefaultBaseUrl)
+        ' Ids starting with "custom", such as "custom-yyyyMMddHHmmss" from the add button, keep
+        ' their stored address; any other id, such as "siliconflow", gets
+        ' ConfigManager.DefaultBaseUrl.
+        Me.BaseUrl = If(active.Id Like "custom*", active.BaseUrl, ConfigManager.DefaultBaseUrl)
         Me.ApiKey = active.ApiKey
         Me.SelectedModel = active.SelectedModel
     End Sub
@@ -117,8 +119,9 @@ Partial Public Class SettingsWindow
             .SelectedModel = "",
             .Model = New List(Of String)()
         }
-        ' Added to this freshly loaded copy only; nothing here writes it to the config file.
+        ' Saved at once, so the selection below and the save on closing find it in the file.
         configData.ApiProviders.Add(provider)
+        ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
 
         ' Reset and then reassigned so the combo box rebuilds its items, including the new
         ' entry.
@@ -137,8 +140,9 @@ Partial Public Class SettingsWindow
         Dim provider = configData.ApiProviders.FirstOrDefault(Function(p) p.Id = selectedId)
         If provider Is Nothing Then Return
         configData.ApiProviders.Remove(provider)
-        ' Run again after removal, so deleting siliconflow itself brings it back.
+        ' Run again after removal, so deleting siliconflow itself brings it back; then saved.
         SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", "https://api.siliconflow.cn")
+        ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
 
         ProviderComboBox.ItemsSource = Nothing
         ProviderComboBox.ItemsSource = configData.ApiProviders
@@ -149,11 +153,12 @@ Partial Public Class SettingsWindow
     End Sub
 
     ''' <summary>
-    ''' Copies the active provider's address, key and model list into the controls and the
-    ''' public properties.
+    ''' Copies the provider selected in the combo box (the first when none is) into the controls
+    ''' and the public properties.
     ''' </summary>
     Private Sub LoadModelsForCurrentProvider()
         Dim configData = ConfigManager.Load(ConfigManager.DefaultConfigPath)
+        configData.SelectedProviderId = TryCast(ProviderComboBox.SelectedValue, String)
         Dim provider = SettingsStore.GetActiveProvider(configData)
         BaseUrlTextBox.Text = provider.BaseUrl
         ApiKeyTextBox.Password = provider.ApiKey
@@ -171,8 +176,8 @@ Partial Public Class SettingsWindow
             ModelComboBox.SelectedItem = Nothing
         End If
         ProviderId = provider.Id
-        ' Same rule as in Closing: only the id "custom" keeps its own address.
-        BaseUrl = If(provider.Id = "custom", provider.BaseUrl, ConfigManager.DefaultBaseUrl)
+        ' Same rule as in Closing: only ids starting with "custom" keep their own address.
+        BaseUrl = If(provider.Id Like "custom*", provider.BaseUrl, ConfigManager.DefaultBaseUrl)
         ApiKey = provider.ApiKey
     End Sub
 
@@ -201,6 +206,7 @@ Partial Public Class SettingsWindow
         ' Async Sub, so callers continue without waiting; every failure inside the Try is
         ' shown in the window instead of being raised.
         Dim configData = ConfigManager.Load(ConfigManager.DefaultConfigPath)
+        configData.SelectedProviderId = TryCast(ProviderComboBox.SelectedValue, String)
         Dim provider = SettingsStore.GetActiveProvider(configData)
         ' Only the siliconflow id, in any letter case, is queried; other providers get a
         ' notice.
