@@ -253,9 +253,14 @@ Partial Public Class FilePreviewPane
                         ' means a newer root or search has replaced this one.
                         If token.IsCancellationRequested OrElse gen <> _treeGeneration Then Return
                         If Not _isInit Then Return
-                        ' Only the file name of the first hit is used, joined to rootPath, so a
-                        ' hit in a subfolder is checked as if it sat directly under the root.
-                        Dim rawPath As String = Path.Combine(rootPath, prevTask.Result(0).FileName)
+                        ' No hit, or no SDK, gives the caller an empty list.
+                        If prevTask.Result.Count = 0 Then
+                            callback(New List(Of SearchResult))
+                            Return
+                        End If
+                        ' The first hit's full path as Everything reported it, so a hit in a
+                        ' subfolder of the root is found where it lies.
+                        Dim rawPath As String = prevTask.Result(0).FilePath
                         Dim segments = SanitizeShortSegments(rawPath, rootPath)
                         Dim filePath As String = segments.Item1          ' 规范化路径，用于 File.Exists / 预览
                         Dim displayPath As String = segments.Item2       ' 原始路径，用于回调 / 规范化前的 WebView 数据
@@ -306,7 +311,7 @@ Partial Public Class FilePreviewPane
                             callback(New List(Of SearchResult) From {result})
                             Return
                         End If
-                        ' When the root-relative file does not exist, searches again with the
+                        ' When the reported file does not exist, searches again with the
                         ' first hit's name joined to the search text; it keeps the same token,
                         ' root and generation, so newer work still cancels the retry.
                         SearchAllFiles(Path.Combine(prevTask.Result(0).FileName, searchText), token, rootPath, gen, callback)
