@@ -27,10 +27,13 @@ Partial Public Class ChartPane
         Dim scaleW = maxWidth / pic.Width
         Dim scaleH = maxHeight / pic.Height
         ' Example: a 1600x900 picture gives 0.5 and about 0.67, so it becomes 800x450. Capping at
-        ' 1 means smaller images are never enlarged.
+        ' 1 means smaller images are never enlarged. Both targets are taken before either is set,
+        ' since with the aspect ratio locked setting the width already scales the height.
         Dim scale = Math.Min(1, Math.Min(scaleW, scaleH))
-        pic.Width *= scale
-        pic.Height *= scale
+        Dim newWidth As Double = pic.Width * scale
+        Dim newHeight As Double = pic.Height * scale
+        pic.Width = newWidth
+        pic.Height = newHeight
     End Sub
 
     ''' <summary>Releases the pane's resources once; later calls do nothing.</summary>
