@@ -77,9 +77,9 @@ Partial Public Class UserAuthWindow
     ''' </summary>
     Private _passwordVisible As Boolean
     ''' <summary>
-    ''' ForgotPasswordBtn_Click and EnsureForgotPasswordMode set it, and no method here sets it back
-    ''' to False; while it is True, login sends a "recovery" code and ValidateCredentials skips the
-    ''' password checks.
+    ''' ForgotPasswordBtn_Click and EnsureForgotPasswordMode set it, and RegisterTabBtn_Click sets it
+    ''' back to False; while it is True, login sends a "recovery" code and ValidateCredentials skips
+    ''' the password checks.
     ''' </summary>
     Private _forgotPasswordMode As Boolean
     ''' <summary>
@@ -308,11 +308,13 @@ Partial Public Class UserAuthWindow
     End Sub
 
     ''' <summary>
-    ''' Register-tab layout: the code panel is always visible here and the forgot-password button is
-    ''' hidden.
+    ''' Register-tab layout: recovery mode ends and the password panel shows again, the code panel
+    ''' is always visible here and the forgot-password button is hidden.
     ''' </summary>
     Private Sub RegisterTabBtn_Click(sender As Object, e As RoutedEventArgs)
         _isLoginTab = False
+        _forgotPasswordMode = False
+        RegisterPasswordPanel.Visibility = Visibility.Visible
         LoginTabBtn.IsEnabled = True
         RegisterTabBtn.IsEnabled = False
         LoginBtn.Visibility = Visibility.Collapsed
@@ -596,7 +598,7 @@ Partial Public Class UserAuthWindow
     ''' <summary>
     ''' Validation failures return before the button enters its loading state. The success dialog
     ''' appears only for results of type "recovery". The loading state is cleared before the
-    ''' result's error is checked.
+    ''' result's error is checked, and before a failed send's exception reaches the caller.
     ''' </summary>
     Private Async Function SendVerificationCodeAsync(emailText As String, type As String) As Task
         If String.IsNullOrWhiteSpace(emailText) Then
@@ -617,7 +619,13 @@ Partial Public Class UserAuthWindow
 
         SetLoadingState(SendVerificationCodeBtn, True)
 
-        Dim sendResult = Await _client.SendSignUpOtpAsync(emailText, type)
+        Dim sendResult As AuthResult
+        Try
+            sendResult = Await _client.SendSignUpOtpAsync(emailText, type)
+        Catch
+            SetLoadingState(SendVerificationCodeBtn, False)
+            Throw
+        End Try
 
         If sendResult.Success AndAlso sendResult.Type = "recovery" Then
             CurtainDialog.Show(MessageText, sendResult.Message, 10000, "验证码发送成功")
@@ -793,8 +801,8 @@ Partial Public Class UserAuthWindow
         End If
     End Sub
     ''' <summary>
-    ''' Switches to the recovery layout and unlocks the email field. The countdown starts right
-    ''' away, so the send button stays disabled for the first 60 seconds.
+    ''' Switches to the recovery layout and unlocks the email field. The send button is ready at
+    ''' once; the countdown starts when a code has been sent.
     ''' </summary>
     Private Sub ForgotPasswordBtn_Click(sender As Object, e As RoutedEventArgs)
         _forgotPasswordMode = True
@@ -806,7 +814,7 @@ Partial Public Class UserAuthWindow
         SendVerificationCodeBtn.Visibility = Visibility.Visible
 
         ClearReadOnlyEmailHint()
-        StartVerificationTimer()
+        StopVerificationTimer()
     End Sub
 
     ''' <summary>
