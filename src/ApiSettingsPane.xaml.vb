@@ -1,5 +1,5 @@
 ' User control that hosts the WebViewSettings WebView2 and creates an HttpClient in its
-' constructor. The Loaded and Unloaded handlers do no work. ProbeResult holds the result of an
+' constructor, disposed with the pane. The Loaded and Unloaded handlers do no work. ProbeResult holds the result of an
 ' availability check: a success flag, the status code, a message, detail text and a model count.
 Imports System.Net.Http
 Imports System.Net.Http.Headers
@@ -29,11 +29,11 @@ Public Class ApiSettingsPane
     Private disposedValue As Boolean
 
     ''' <summary>
-    ''' Only records that disposal happened; later calls do nothing, and the HttpClient is not
-    ''' touched here.
+    ''' Disposes the HttpClient once; later calls do nothing.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
+            If disposing Then _httpClient.Dispose()
             disposedValue = True
         End If
     End Sub

@@ -34,6 +34,7 @@ Partial Public Class DiagramEditorControl
 
     Private Sub WebViewDiagram_CoreWebView2InitializationCompleted(sender As Object, e As CoreWebView2InitializationCompletedEventArgs)
         If WebViewDiagram.CoreWebView2 Is Nothing Then
+            Debug.WriteLine($"CoreWebView2 初始化失败: {e.InitializationException}")
             Exit Sub
         End If
 

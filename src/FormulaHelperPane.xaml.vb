@@ -257,13 +257,14 @@ Partial Public Class FormulaHelperPane
                 timer.Start()
             Else
                 ' This timer never touches the worker's local list. It reads the published
-                ' _formulaCache once the pending marker is cleared.
+                ' _formulaCache once the pending marker is cleared, or an empty list when none was
+                ' published, since the builder's tick may already have cleared a failure.
                 Dim timer2 As New DispatcherTimer(TimeSpan.FromMilliseconds(40), DispatcherPriority.Background,
                     Sub(ts As Object, te As EventArgs)
                         If _pendingFormulas Is Nothing Then
                             DirectCast(ts, DispatcherTimer).Stop()
                             If _pendingFailure Is Nothing Then
-                                _formulas = _formulaCache
+                                _formulas = If(_formulaCache, New List(Of FormulaInfo))
                             Else
                                 _formulas = New List(Of FormulaInfo)
                             End If
