@@ -123,8 +123,7 @@ Public Class DeepSeekService
             request.ReasoningEffort = _reasoningEffort
         End If
 
-        Dim response = Await SendRequestAsync(request, cancellationToken)
-        Return response
+        Return Await SendRequestAsync(request, cancellationToken)
     End Function
 
     ' ========== 核心方法：发起流式对话 ==========
@@ -281,14 +280,13 @@ Public Class DeepSeekService
         Dim responseJson = Await response.Content.ReadAsStringAsync()
 
         If Not response.IsSuccessStatusCode Then
-            Dim error_ex = $"API Error ({CInt(response.StatusCode)}): {responseJson}"
-            _lastError = error_ex
-            Throw New Exception(error_ex)
+            Dim errorMessage = $"API Error ({CInt(response.StatusCode)}): {responseJson}"
+            _lastError = errorMessage
+            Throw New Exception(errorMessage)
         End If
 
         ' An unparseable body throws a Newtonsoft.Json exception and leaves LastError untouched.
-        Dim chatResponse = JsonConvert.DeserializeObject(Of ChatResponse)(responseJson)
-        Return chatResponse
+        Return JsonConvert.DeserializeObject(Of ChatResponse)(responseJson)
     End Function
 
     Private Async Function SendStreamRequestAsync(request As ChatRequest,
@@ -305,9 +303,9 @@ Public Class DeepSeekService
             Using httpResponse = Await _httpClient.SendAsync(httpRequest, HttpCompletionOption.ResponseHeadersRead, cancellationToken)
                 If Not httpResponse.IsSuccessStatusCode Then
                     Dim responseJson = Await httpResponse.Content.ReadAsStringAsync()
-                    Dim error_ex = $"API Error ({CInt(httpResponse.StatusCode)}): {responseJson}"
-                    _lastError = error_ex
-                    Throw New Exception(error_ex)
+                    Dim errorMessage = $"API Error ({CInt(httpResponse.StatusCode)}): {responseJson}"
+                    _lastError = errorMessage
+                    Throw New Exception(errorMessage)
                 End If
 
                 ' ========== 循环读取流式数据 ==========
@@ -361,7 +359,7 @@ Public Class DeepSeekService
                                     ' object.
                                     Dim delta = choice.Delta
 
-                                    ' 3.2 推理内容
+                                    ' 推理内容
                                     If Not String.IsNullOrEmpty(delta?.ReasoningContent) Then
                                         reasoningContent.Append(delta.ReasoningContent)
                                         ' Reasoning deltas carry no flag, so a subscriber sees
@@ -373,7 +371,7 @@ Public Class DeepSeekService
                                         })
                                     End If
 
-                                    ' 3.3 文本内容
+                                    ' 文本内容
                                     If Not String.IsNullOrEmpty(delta?.Content) Then
                                         content.Append(delta.Content)
                                         RaiseEvent StreamChunkReceived(Me, New StreamChunkEventArgs With {
@@ -406,9 +404,9 @@ Public Class DeepSeekService
         Dim responseJson = Await response.Content.ReadAsStringAsync()
 
         If Not response.IsSuccessStatusCode Then
-            Dim error_ex = $"API Error ({CInt(response.StatusCode)}): {responseJson}"
-            _lastError = error_ex
-            Throw New Exception(error_ex)
+            Dim errorMessage = $"API Error ({CInt(response.StatusCode)}): {responseJson}"
+            _lastError = errorMessage
+            Throw New Exception(errorMessage)
         End If
 
         Return responseJson
@@ -442,7 +440,7 @@ Public Class UsageEventArgs
             Dim total = PromptCacheHitTokens + PromptCacheMissTokens
             ' Percentage of prompt tokens served from cache: 30 hits and 70 misses give 30.0; zero
             ' of both gives 0 instead of dividing by zero.
-            Return If(total > 0, CDbl(PromptCacheHitTokens) / total * 100, 0)
+            Return If(total > 0, PromptCacheHitTokens / total * 100, 0)
         End Get
     End Property
 End Class
