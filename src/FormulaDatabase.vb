@@ -26,7 +26,7 @@ Partial Public Module FormulaDatabase
     Private Function NewFormula(name As String, category As String, description As String, syntax As String, ParamArray parameterNames As String()) As FormulaInfo
         Return New FormulaInfo With {
             .Name = name, .Category = category, .Description = description, .Syntax = syntax,
-            .Parameters = parameterNames.Select(Function(n) New FormulaParameter With {.Name = n, .Optional_ = syntax.Contains("[" & n & "]")}).ToList()
+            .Parameters = parameterNames.Select(Function(n) New FormulaParameter With {.Name = n, .Optional = syntax.Contains("[" & n & "]")}).ToList()
         }
     End Function
 

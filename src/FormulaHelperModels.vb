@@ -76,9 +76,9 @@ Public Class FormulaParameter
     Public Property Name As String
     Public Property Description As String
     ''' <summary>
-    ''' The trailing underscore is needed because Optional is a VB keyword.
+    ''' Bracketed because Optional is a VB keyword.
     ''' </summary>
-    Public Property Optional_ As Boolean
+    Public Property [Optional] As Boolean
     Public Property Placeholder As String
     Public Property OptionalBadgeVis As Visibility
 End Class

@@ -259,7 +259,7 @@ Partial Public Class FormulaHelperPane
                 ' This timer never touches the worker's local list. It reads the published
                 ' _formulaCache once the pending marker is cleared, or an empty list when none was
                 ' published, since the builder's tick may already have cleared a failure.
-                Dim timer2 As New DispatcherTimer(TimeSpan.FromMilliseconds(40), DispatcherPriority.Background,
+                Dim waitTimer As New DispatcherTimer(TimeSpan.FromMilliseconds(40), DispatcherPriority.Background,
                     Sub(ts As Object, te As EventArgs)
                         If _pendingFormulas Is Nothing Then
                             DirectCast(ts, DispatcherTimer).Stop()
@@ -274,7 +274,7 @@ Partial Public Class FormulaHelperPane
                             InitFirstFormula()
                         End If
                     End Sub, Me.Dispatcher)
-                timer2.Start()
+                waitTimer.Start()
             End If
         Else
             ' The cache is already built, so everything binds synchronously with no timer.
@@ -590,12 +590,12 @@ Partial Public Class FormulaHelperPane
         ' from the first cache entry with the same name.
         Dim needsRequery As Boolean = _formulas Is Nothing OrElse _formulas.Count = 0 OrElse String.Equals(formula.Name, "NOW", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(formula.Name, "TODAY", StringComparison.OrdinalIgnoreCase)
         If needsRequery AndAlso (formula.Args Is Nothing OrElse formula.Args.Count = 0) Then
-            Dim f2 = LoadFormulasArray.FirstOrDefault(Function(x) String.Equals(x.Name, formula.Name, StringComparison.OrdinalIgnoreCase))
-            If f2 IsNot Nothing Then
-                formula.Syntax = f2.Syntax
-                formula.Args = If(f2.Args, New List(Of FormulaArgInfo))
-                formula.Desc = f2.Desc
-                formula.Examples = f2.Examples
+            Dim cachedFormula = LoadFormulasArray.FirstOrDefault(Function(x) String.Equals(x.Name, formula.Name, StringComparison.OrdinalIgnoreCase))
+            If cachedFormula IsNot Nothing Then
+                formula.Syntax = cachedFormula.Syntax
+                formula.Args = If(cachedFormula.Args, New List(Of FormulaArgInfo))
+                formula.Desc = cachedFormula.Desc
+                formula.Examples = cachedFormula.Examples
             End If
         End If
         FormulaNameText.Text = formula.Name
@@ -701,7 +701,7 @@ Partial Public Class FormulaHelperPane
                          .Name = name,
                          .Category = category,
                          .Desc = GetFunctionDesc(name),
-                         .Syntax = $"=" & name & "()",
+                         .Syntax = "=" & name & "()",
                          .Args = New List(Of FormulaArgInfo)
                      })
         Next
@@ -777,7 +777,7 @@ Partial Public Class FormulaHelperPane
             Return
         End If
 
-        That_EnsureDetailSelection()
+        EnsureDetailSelection()
         CollapseList()
         ClearAiError()
         ExplainBorder.Visibility = Visibility.Visible
@@ -839,7 +839,7 @@ Partial Public Class FormulaHelperPane
 
 
     ' 所有错误和示例说明改为调用大模型，不在这里写死
-    Private Sub That_EnsureDetailSelection()
+    Private Sub EnsureDetailSelection()
 
     End Sub
 
@@ -852,18 +852,18 @@ Partial Public Class FormulaHelperPane
         If String.IsNullOrWhiteSpace(reply) Then Return String.Empty
         Dim s = reply
         s = s.Replace("**", "")
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^有什么函数问题我可以帮您.*", "", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^(计算优先级|运算顺序|优先级):.*$", "", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "^有什么函数问题我可以帮您.*", "", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "^(计算优先级|运算顺序|优先级):.*$", "", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
         ' The dot is escaped, so only lines containing the literal text "1.2" are blanked, for
         ' example a sub-heading "1.2 参数".
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^.*1\.2.*$", "", System.Text.RegularExpressions.RegexOptions.Multiline)
+        s = Regex.Replace(s, "^.*1\.2.*$", "", RegexOptions.Multiline)
         ' With no end anchor, only the part of the line up to and including "计算2 +" is
         ' removed; the rest of the line stays.
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^.*计算2\s+\+\s*", "", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^.*(先算|即先计算).*$", "", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "^.*计算2\s+\+\s*", "", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "^.*(先算|即先计算).*$", "", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
         ' Any line containing a plus sign is blanked, so a line such as "=A1+B1" disappears
         ' from the reply.
-        s = System.Text.RegularExpressions.Regex.Replace(s, "^.*(运算顺序|优先级|计算2|\+).*$", "", System.Text.RegularExpressions.RegexOptions.Multiline Or System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+        s = Regex.Replace(s, "^.*(运算顺序|优先级|计算2|\+).*$", "", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
         Return s.Trim()
     End Function
 
@@ -872,8 +872,7 @@ Partial Public Class FormulaHelperPane
     ''' </summary>
     Private Function SanitizeExplain(reply As String, formula As FormulaInfo) As String
         If String.IsNullOrWhiteSpace(reply) Then Return String.Empty
-        Dim s = SanitizePlainText(reply, formula)
-        Return s
+        Return SanitizePlainText(reply, formula)
     End Function
 
     Private Async Function AskAiAsync(question As String) As Task(Of String)
@@ -887,14 +886,11 @@ Partial Public Class FormulaHelperPane
     ''' </summary>
     Private Sub FormulaSyntaxText_PreviewMouseWheel(sender As Object, e As MouseWheelEventArgs)
         If Keyboard.Modifiers = ModifierKeys.Control Then
-            Dim tb = TryCast(FormulaSyntaxText, TextBlock)
-            If tb IsNot Nothing Then
-                Dim [step] = If(e.Delta > 0, 1.0, -1.0)
-                Dim newSize = tb.FontSize + [step]
-                If newSize < 10.0 Then newSize = 10.0
-                If newSize > 20.0 Then newSize = 20.0
-                tb.FontSize = newSize
-            End If
+            Dim [step] = If(e.Delta > 0, 1.0, -1.0)
+            Dim newSize = FormulaSyntaxText.FontSize + [step]
+            If newSize < 10.0 Then newSize = 10.0
+            If newSize > 20.0 Then newSize = 20.0
+            FormulaSyntaxText.FontSize = newSize
             e.Handled = True
         End If
     End Sub
