@@ -322,7 +322,6 @@ Partial Public Class UserAuthWindow
         LoginTabBtn.Background = TryFindResource("SecondaryTextBrush")
         RegisterTabBtn.Background = TryFindResource("MainColorBrush")
         PasswordLabel.Text = "设置密码："
-        SendVerificationCodeBtn.Visibility = Visibility.Collapsed
         VerificationCodePanel.Visibility = Visibility.Visible
         SendVerificationCodeBtn.Visibility = Visibility.Collapsed
         ForgotPasswordBtn.Visibility = Visibility.Collapsed
@@ -651,7 +650,7 @@ Partial Public Class UserAuthWindow
     End Sub
 
     ''' <summary>
-    ''' When_closePopup sets the text first. TextChanged then runs with the full address, which
+    ''' SetEmailText sets the text first. TextChanged then runs with the full address, which
     ''' still matches its domain, before CloseEmailSuggestion closes the popup and arms
     ''' _isClosingPopup.
     ''' </summary>
@@ -659,12 +658,12 @@ Partial Public Class UserAuthWindow
         If EmailSuggestionList.SelectedItem Is Nothing Then Return
 
         Dim suggestion = EmailSuggestionList.SelectedItem.ToString()
-        When_closePopup(suggestion)
+        SetEmailText(suggestion)
         CloseEmailSuggestion()
         EmailTextBox.Focus()
     End Sub
 
-    Private Sub When_closePopup(suggestion As String)
+    Private Sub SetEmailText(suggestion As String)
         EmailTextBox.Text = suggestion
         EmailTextBox.Select(suggestion.Length, 0)
     End Sub
@@ -1019,8 +1018,7 @@ Partial Public Class UserAuthWindow
         tokenSource.CancelAfter(timeout)
 
         Try
-            Dim result = operation(tokenSource.Token)
-            Return Await result.ConfigureAwait(False)
+            Return Await operation(tokenSource.Token).ConfigureAwait(False)
         Finally
             If ReferenceEquals(_cts, tokenSource) Then
                 Dim current = Interlocked.Exchange(_cts, Nothing)
