@@ -17,10 +17,10 @@ Public Class AiOfficialSitePane
             WebViewSite.Visibility = Visibility.Visible
             Return
         End If
-        InitAsync()
+        InitializeSite()
     End Sub
 
-    Private Sub InitAsync()
+    Private Sub InitializeSite()
         ' Clears the fallback state so a fresh start always shows the live site.
         _showingFallback = False
         WebViewSite.Visibility = Visibility.Visible

@@ -123,11 +123,11 @@ Partial Public Class FilePreviewPane
             Dim proc = Process.GetCurrentProcess()
             ' Uses the 64-bit DLL when the host product name mentions x64 or AMD64 or the process
             ' itself is 64-bit, since a process can load only a DLL of its own bitness.
-            Dim arch As Boolean = proc.MainModule.FileVersionInfo.ProductName.Contains("x64") _
+            Dim is64Bit As Boolean = proc.MainModule.FileVersionInfo.ProductName.Contains("x64") _
                 OrElse proc.MainModule.FileVersionInfo.ProductName.Contains("AMD64") _
                 OrElse Environment.Is64BitProcess
             ' 使用 SDK 进行搜索
-            If arch Then
+            If is64Bit Then
                 ' Caps the query at 200 hits and requests a fixed set of result fields; both calls
                 ' set SDK state that the following query uses.
                 Everything64SetMax(200)
@@ -286,7 +286,7 @@ Partial Public Class FilePreviewPane
                                     .SourceFolder = sizeText
                                 }
                             ' 生成并通过 WebView 发送预览
-                            Dim cb As Action = Sub()
+                            Dim startPreview As Action = Sub()
                                                    ' Captured before generation starts so that a
                                                    ' preview requested in the meantime can be detected
                                                    ' when this one completes.
@@ -307,7 +307,7 @@ Partial Public Class FilePreviewPane
                                                End Sub
                             ' The preview is generated in the background while the callback is
                             ' invoked right away with the single result.
-                            cb()
+                            startPreview()
                             callback(New List(Of SearchResult) From {result})
                             Return
                         End If

@@ -706,7 +706,7 @@ Partial Public Class UserAuthWindow
             button.IsEnabled = False
         Else
             If TypeOf button.Tag Is String Then
-                button.Content = DirectCast(button.Tag, String)
+                button.Content = button.Tag
             End If
             button.IsEnabled = True
         End If
