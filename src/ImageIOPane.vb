@@ -45,7 +45,7 @@ Partial Public Class ImageIOPane
     Private _matchColumnValues As Dictionary(Of String, Microsoft.Office.Interop.Excel.Range)
 
     Private _exportNameColumn As Dictionary(Of Integer, String) ' 行索引 -> 自定义名称
-    Private _exportNameColumnAddress As String ' 新增：保存导出命名列的地址
+    Private _exportNameColumnAddress As String ' 导出命名列的地址
 
     Private WithEvents _webView As Microsoft.Web.WebView2.Wpf.WebView2
 

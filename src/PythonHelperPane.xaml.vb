@@ -81,7 +81,7 @@ Partial Public Class PythonHelperPane
     Public Sub Dispose() Implements IDisposable.Dispose
         GC.SuppressFinalize(Me)
 
-        ' 第三步：清理运行器状态
+        ' 清理运行器状态
         If _runner IsNot Nothing Then
             ' The empty catch lets WebView2 teardown still run when the runner fails to dispose.
             Try
@@ -92,7 +92,7 @@ Partial Public Class PythonHelperPane
             End Try
         End If
 
-        ' 第四步：清理 WebView2（最后清理）
+        ' 清理 WebView2（最后清理）
         If WebViewPython IsNot Nothing Then
             Try
                 ' The page is replaced with an empty document before disposal, inside the same try

@@ -45,7 +45,7 @@ Partial Public Class SettingsWindow
         Dim configData = ConfigManager.Load(ConfigManager.DefaultConfigPath)
         ' Adds the siliconflow entry if it is missing and saves it, so there is a default item to
         ' select whose fields the file holds.
-        SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", "https://api.siliconflow.cn")
+        SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", ConfigManager.DefaultBaseUrl)
         ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
         ProviderComboBox.ItemsSource = configData.ApiProviders
         ProviderComboBox.DisplayMemberPath = "Name"
@@ -59,7 +59,7 @@ Partial Public Class SettingsWindow
         ProviderComboBox.SelectedValue = currentId
 
         If String.IsNullOrWhiteSpace(BaseUrl) Then
-            BaseUrl = "https://api.siliconflow.cn"
+            BaseUrl = ConfigManager.DefaultBaseUrl
         End If
 
         ' These first values are replaced by LoadModelsForCurrentProvider below, which writes
@@ -141,7 +141,7 @@ Partial Public Class SettingsWindow
         If provider Is Nothing Then Return
         configData.ApiProviders.Remove(provider)
         ' Run again after removal, so deleting siliconflow itself brings it back; then saved.
-        SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", "https://api.siliconflow.cn")
+        SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", ConfigManager.DefaultBaseUrl)
         ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
 
         ProviderComboBox.ItemsSource = Nothing

@@ -9,7 +9,7 @@ Partial Public Class TextExtractPane
     Inherits System.Windows.Controls.UserControl
     Implements IDisposable
 
-    ' 可选：定义强类型JSON模型（更安全），也可直接用Dictionary避免新增类
+    ' JSON 树节点模型
     Private Class JsonTreeNode
         ''' <summary>
         ''' These JsonProperty attributes give the lower camel-case JSON keys used by
@@ -44,7 +44,7 @@ Partial Public Class TextExtractPane
         Public Property HasChildren As Boolean
     End Class
 
-    ' 定义表格行数据模型（在 Partial Class 中添加）
+    ' 表格行数据模型
     Private Class JsonTableRow
         Public Property Address As String
         ''' <summary>
@@ -54,7 +54,7 @@ Partial Public Class TextExtractPane
         Public Property Values As Dictionary(Of String, String)
     End Class
 
-    ' 定义提取项数据模型
+    ' 提取项数据模型
     Private Class ExtractItem
         Public Property Address As String
         Public Property Text As String
