@@ -291,27 +291,27 @@ Partial Public Class FormulaHelperPane
     ''' tooltip of "逻辑 11个".
     ''' </summary>
     Private Sub InitFormulaCategories()
-        Dim agg As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        Dim counts As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
         For Each f In _formulas
             Dim c = f.Category
-            If agg.ContainsKey(c) Then
-                agg(c) += 1
+            If counts.ContainsKey(c) Then
+                counts(c) += 1
             Else
-                agg(c) = 1
+                counts(c) = 1
             End If
         Next
         CategoryIconPanel.Children.Clear()
         For Each ordered In _categoryOrder
             ' Takes the key as it is stored in the counts dictionary, so the Tag matches the
             ' entries' own Category text.
-            Dim key = agg.Keys.FirstOrDefault(Function(k) String.Equals(k, ordered, StringComparison.OrdinalIgnoreCase))
+            Dim key = counts.Keys.FirstOrDefault(Function(k) String.Equals(k, ordered, StringComparison.OrdinalIgnoreCase))
             If Not String.IsNullOrEmpty(key) Then
                 Dim icon As String = Nothing
                 If Not _categoryIcons.TryGetValue(key, icon) Then icon = key
                 Dim btn As New Button With {
                     .Content = icon,
                     .Tag = key,
-                    .ToolTip = key & " " & agg(key) & "个",
+                    .ToolTip = key & " " & counts(key) & "个",
                     .Padding = New Thickness(4, 2, 4, 2),
                     .Margin = New Thickness(2, 0, 2, 0)
                 }
@@ -488,15 +488,15 @@ Partial Public Class FormulaHelperPane
     ''' </summary>
     Private Sub BuildFormulaSyntaxAndArgs(list As List(Of FormulaInfo))
         list.ForEach(Sub(f)
-                         Dim t = f.Syntax
-                         If String.IsNullOrWhiteSpace(t) Then t = $"={f.Name}()"
-                         Dim a = ParseArgs(t)
-                         If (a Is Nothing OrElse a.Count = 0) AndAlso Not String.Equals(f.Name, "NOW", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(f.Name, "TODAY", StringComparison.OrdinalIgnoreCase) Then
-                             t = $"={f.Name}()"
-                             a = ParseArgs(t)
+                         Dim syntax = f.Syntax
+                         If String.IsNullOrWhiteSpace(syntax) Then syntax = $"={f.Name}()"
+                         Dim args = ParseArgs(syntax)
+                         If (args Is Nothing OrElse args.Count = 0) AndAlso Not String.Equals(f.Name, "NOW", StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(f.Name, "TODAY", StringComparison.OrdinalIgnoreCase) Then
+                             syntax = $"={f.Name}()"
+                             args = ParseArgs(syntax)
                          End If
-                         f.Syntax = t
-                         f.Args = If(EnsureArgs(a, f.Name), a, New List(Of FormulaArgInfo) From {New FormulaArgInfo With {.Name = "参数", .Desc = ""}})
+                         f.Syntax = syntax
+                         f.Args = If(EnsureArgs(args, f.Name), args, New List(Of FormulaArgInfo) From {New FormulaArgInfo With {.Name = "参数", .Desc = ""}})
                      End Sub)
     End Sub
 
@@ -525,12 +525,12 @@ Partial Public Class FormulaHelperPane
             Dim inner = t.Substring(i + 1, j - i - 1)
             If inner.Trim() = "" Then Return res
             ' Full-width commas are treated like ASCII commas.
-            Dim co = inner.Replace("，", ",")
+            Dim normalized = inner.Replace("，", ",")
             Dim k As Integer = 0
-            Dim acc As Integer = 0
+            Dim depth As Integer = 0
             Dim cur As New StringBuilder()
-            For Each ch In co
-                If ch = "," AndAlso acc = 0 Then
+            For Each ch In normalized
+                If ch = "," AndAlso depth = 0 Then
                     Dim s = cur.ToString().Trim()
                     ' Empty segments are skipped without using up a number, so "a,,b" yields
                     ' 参数1 "a" and 参数2 "b".
@@ -540,10 +540,10 @@ Partial Public Class FormulaHelperPane
                     End If
                     cur = New StringBuilder()
                 Else
-                    If ch = "(" OrElse ch = "[" OrElse ch = "{" Then acc += 1
+                    If ch = "(" OrElse ch = "[" OrElse ch = "{" Then depth += 1
                     ' A stray closer drives the depth below zero. From then on, no later comma
                     ' splits at top level.
-                    If ch = ")" OrElse ch = "]" OrElse ch = "}" Then acc -= 1
+                    If ch = ")" OrElse ch = "]" OrElse ch = "}" Then depth -= 1
                     cur.Append(ch)
                 End If
             Next

@@ -2,7 +2,7 @@
 ' public option, plan, KPI and chart-choice classes carry what is offered to and picked by the
 ' user. The private spec, palette, profile and box classes hold what is worked out for drawing.
 ' The theme, chart-key and colour tables are Shared ReadOnly, so they can be set only when the
-' class is first initialised. The palette P and the options Opts are Shared but writable, so every
+' class is first initialised. The palette and the options Opts are Shared but writable, so every
 ' instance reads and overwrites the same values; only _excel belongs to a single instance.
 Imports Microsoft.Office.Interop.Excel
 
@@ -19,7 +19,7 @@ Public NotInheritable Class NativeDashboardService
     ''' <summary>
     ''' Active palette; every instance sees a replacement at once.
     ''' </summary>
-    Private Shared P As DashboardPalette
+    Private Shared Palette As DashboardPalette
     Public Shared ReadOnly ThemeKeys As String()
     Public Shared ReadOnly ThemeLabels As String()
     ''' <summary>
