@@ -42,11 +42,9 @@ Partial Public Class SettingsWindow
         _loadingProvider = True
 
         ' 首先加载服务商列表
-        Dim configData = ConfigManager.Load(ConfigManager.DefaultConfigPath)
         ' Adds the siliconflow entry if it is missing and saves it, so there is a default item to
         ' select whose fields the file holds.
-        SettingsStore.EnsureProviderExists(configData, "siliconflow", "硅基流动", ConfigManager.DefaultBaseUrl)
-        ConfigManager.Save(ConfigManager.DefaultConfigPath, configData)
+        Dim configData = SettingsStore.SaveProvidersAndReturnConfig(ConfigManager.DefaultConfigPath)
         ProviderComboBox.ItemsSource = configData.ApiProviders
         ProviderComboBox.DisplayMemberPath = "Name"
         ' Items show Name, and SelectedValue is matched against Id, so a provider is selected
