@@ -1,6 +1,7 @@
 ' User control that hosts the WebViewSettings WebView2 and creates an HttpClient in its
-' constructor, disposed with the pane. The Loaded and Unloaded handlers do no work. ProbeResult holds the result of an
-' availability check: a success flag, the status code, a message, detail text and a model count.
+' constructor, disposed with the pane. The Loaded and Unloaded handlers do no work. ProbeResult
+' holds the result of an availability check: a success flag, the status code, a message, detail
+' text and a model count.
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports System.Text.Json
